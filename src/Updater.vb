@@ -10,7 +10,7 @@ Public Class Updater
     ''' The ticks value is fixed when the form is created, so every check in one session requests
     ''' the same URL.
     ''' </summary>
-    Dim remoteVersionURL As String = "https://updates.example/gamesavemanager/version/version.ini?timestamp=" & DateTime.Now.Ticks
+    Dim remoteVersionURL As String = ConfigurationManager.AppSettings("UpdateServer") & "version/version.ini?timestamp=" & DateTime.Now.Ticks
     Private lastVersion As String = ""
     Private WithEvents WebClient As New WebClient
     Dim drag As Boolean
@@ -57,7 +57,7 @@ Public Class Updater
             ' Define the download URL and save path
             downloadpath = Application.StartupPath & "\GSaveLight.exe"
             Threading.Thread.Sleep(1000)
-            downloadUrl = "https://updates.example/gamesavemanager/update/GSaveLight.exe"
+            downloadUrl = ConfigurationManager.AppSettings("UpdateServer") & "update/GSaveLight.exe"
             ' GetTempFileName creates an empty file, and the download writes over it.
             savePath = Path.GetTempFileName()
             Try
