@@ -20,6 +20,7 @@ Public Class Updater
     Dim savePath As String = ""
     Dim expectedHash As String = ""
     Dim checkIfDone As Boolean = False
+    Dim versionText As String = ""
 
     Private Sub Me_MouseDown(sender As Object, e As MouseEventArgs) Handles Me.MouseDown, TitleLbl.MouseDown
         drag = True
@@ -68,8 +69,9 @@ Public Class Updater
                 Threading.Thread.Sleep(1000)
                 btnDownload.Text = "Run"
             Catch ex As Exception
+                MessageBox.Show("Error: " & ex.Message)
+                btnDownload.Enabled = True
             End Try
-            btnDownload.Enabled = True
         Catch ex As Exception
         End Try
     End Sub
@@ -82,6 +84,7 @@ Public Class Updater
     End Sub
 
     Private Sub WebClient_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles WebClient.DownloadFileCompleted
+        checkIfDone = False
         If e.Cancelled Then
             MessageBox.Show("Download cancelled.")
         ElseIf e.Error IsNot Nothing Then
@@ -103,11 +106,14 @@ Public Class Updater
                 ' The download goes to a temp file first, so the installed exe is only replaced
                 ' after its hash has matched.
                 File.Copy(savePath, downloadpath, True)
+                File.WriteAllText(versionIni, versionText)
                 File.Delete(savePath)
                 System.Diagnostics.Process.Start(downloadpath)
                 Threading.Thread.Sleep(1000)
                 Application.Exit()
             Catch ex As Exception
+                File.Delete(savePath)
+                MessageBox.Show("Error: " & ex.Message)
             End Try
         End If
     End Sub
@@ -127,34 +133,32 @@ Public Class Updater
     Public Sub CheckForUpdates()
         Dim localHash As String = ""
 
-
-        ' Hitung MD5 hash dari file lokal
-        Using stream As New FileStream(GSaveLight, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            Dim hasher As New MD5CryptoServiceProvider()
-            hasher.ComputeHash(stream)
-            Dim hashBytes As Byte() = hasher.Hash
-
-            Dim sb As New StringBuilder()
-            For Each b As Byte In hashBytes
-                ' Two uppercase hex digits per byte, so the 16 MD5 bytes become 32 characters. For
-                ' example, 0x0A gives "0A".
-                sb.Append(String.Format("{0:X2}", b)) ' Format dalam Hexadecimal
-            Next
-            localHash = UCase(sb.ToString())
-
-            hasher.Clear()
-        End Using
-
-        ' Hashing above and this download sit outside the Try, so their exceptions go to the
-        ' caller.
-        Dim webClient As New WebClient()
-        Dim versionData As String = webClient.DownloadString(remoteVersionURL)
-
-        Dim remoteHash As String = ParseVersion(versionData, "Hash")
-        Dim remoteVer As String = ParseVersion(versionData, "LatestVersion")
-
-        ' Cek apakah ada pembaruan
         Try
+            ' Hitung MD5 hash dari file lokal
+            Using stream As New FileStream(GSaveLight, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                Dim hasher As New MD5CryptoServiceProvider()
+                hasher.ComputeHash(stream)
+                Dim hashBytes As Byte() = hasher.Hash
+
+                Dim sb As New StringBuilder()
+                For Each b As Byte In hashBytes
+                    ' Two uppercase hex digits per byte, so the 16 MD5 bytes become 32 characters. For
+                    ' example, 0x0A gives "0A".
+                    sb.Append(String.Format("{0:X2}", b)) ' Format dalam Hexadecimal
+                Next
+                localHash = UCase(sb.ToString())
+
+                hasher.Clear()
+            End Using
+
+            ' Errors of the hashing above and of this download are reported by the Catch below.
+            Dim webClient As New WebClient()
+            Dim versionData As String = webClient.DownloadString(remoteVersionURL)
+
+            Dim remoteHash As String = ParseVersion(versionData, "Hash")
+            Dim remoteVer As String = ParseVersion(versionData, "LatestVersion")
+
+            ' Cek apakah ada pembaruan
             ' The remote hash must be uppercase hex to equal localHash here, and a missing Hash
             ' key gives Nothing, which is reported as already the latest version.
             If remoteHash IsNot Nothing AndAlso remoteHash <> localHash Then
@@ -169,13 +173,11 @@ Public Class Updater
                     Threading.Thread.Sleep(2000) ' Tunggu beberapa detik untuk memastikan aplikasi benar-benar tertutup
                 End If
                 ' Set before StartDownload because DownloadFileCompleted checks the downloaded
-                ' file against expectedHash.
+                ' file against expectedHash, and writes versionText to version.ini once the exe
+                ' has been replaced.
                 expectedHash = remoteHash
+                versionText = "LatestVersion = " & remoteVer & vbCrLf & "Hash = " & remoteHash
                 StartDownload()
-                ' This runs as soon as StartDownload returns, which is once the asynchronous
-                ' download has started, not when it has finished.
-                Dim versionText As String = "LatestVersion = " & remoteVer & vbCrLf & "Hash = " & remoteHash
-                File.WriteAllText(versionIni, versionText)
             Else
                 MsgBox("GSaveLight is already the latest version!")
             End If

@@ -142,6 +142,8 @@ Public Class UpdaterTests
         Dim copy = Process.Start(New ProcessStartInfo(running, "60") With {.UseShellExecute = False})
 
         CType(f.Controls("btnDownload"), Button).PerformClick()
+        ' A second click while the download runs starts nothing.
+        CType(f.Controls("btnDownload"), Button).PerformClick()
         PumpUntil(Function() f.IsDisposed)
 
         Assert.IsTrue(copy.HasExited)
@@ -185,14 +187,28 @@ Public Class UpdaterTests
         PumpUntil(Function() Messages.Count > 0)
         StringAssert.StartsWith("Error: The remote server returned an error: (404)", Messages.Single())
         Assert.AreEqual(File.ReadAllBytes(Older), File.ReadAllBytes(Exe))
+
+        ' GSaveLight.exe held open without sharing, so it cannot be replaced.
+        File.Copy(Newer, servedExe)
+        Messages.Clear()
+        Dim h As New Global.Updater.Updater
+        h.CheckForUpdates()
+        Using held As New FileStream(Exe, FileMode.Open, FileAccess.Read, FileShare.None)
+            PumpUntil(Function() Messages.Count > 0)
+        End Using
+        StringAssert.StartsWith("Error: Sharing violation", Messages.Single())
+        Assert.IsFalse(File.Exists(CStr(GetType(Global.Updater.Updater).GetField("savePath", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(h))))
     End Sub
 
     <Test>
-    Public Sub Check_NoVersionIniOnTheServer_Throws()
+    Public Sub Check_NoVersionIniOnTheServerOrNoGSaveLight_SaysSo()
         Serve()
         File.Delete(Path.Combine(Served, "version", "version.ini"))
         File.Copy(Older, Exe)
         Dim f As New Global.Updater.Updater
-        Assert.Throws(Of Net.WebException)(Sub() f.CheckForUpdates())
+        f.Show()
+        File.Delete(Exe)
+        CType(f.Controls("btnDownload"), Button).PerformClick()
+        Assert.AreEqual({"Error checking for updates: The remote server returned an error: (404) File not found.", "Error checking for updates: Could not find file """ & Exe & """"}, Messages)
     End Sub
 End Class
