@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.Reflection
-
 ' Runs the Updater form as its Main does, beside GSaveLight.exe in Application.StartupPath, against
 ' stubs/update-server.sh on the port of the UpdateServer setting in App.config.
 Public Class UpdaterTests
