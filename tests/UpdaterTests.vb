@@ -170,12 +170,13 @@ Public Class UpdaterTests
         Serve()
         File.Copy(Older, Exe)
         Dim servedExe = Path.Combine(Served, "update", "GSaveLight.exe")
+        Dim savePath = GetType(Global.Updater.Updater).GetField("savePath", BindingFlags.NonPublic Or BindingFlags.Instance)
         File.AppendAllText(servedExe, "changed")
         Dim f As New Global.Updater.Updater
         f.CheckForUpdates()
         PumpUntil(Function() Messages.Count > 0)
         Assert.AreEqual({"Error: the downloaded file does not match the published hash."}, Messages)
-        Assert.IsFalse(File.Exists(CStr(GetType(Global.Updater.Updater).GetField("savePath", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))))
+        Assert.IsFalse(File.Exists(CStr(savePath.GetValue(f))))
 
         File.Delete(servedExe)
         Messages.Clear()
@@ -194,7 +195,7 @@ Public Class UpdaterTests
             PumpUntil(Function() Messages.Count > 0)
         End Using
         StringAssert.StartsWith("Error: Sharing violation", Messages.Single())
-        Assert.IsFalse(File.Exists(CStr(GetType(Global.Updater.Updater).GetField("savePath", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(h))))
+        Assert.IsFalse(File.Exists(CStr(savePath.GetValue(h))))
     End Sub
 
     <Test>
