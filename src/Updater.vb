@@ -214,7 +214,7 @@ Public Class Updater
     ''' The first line containing the key wins, and the value is the text between the first and
     ''' second '='. For example, "Hash = AB12" gives "AB12".
     ''' </summary>
-    Private Function ParseVersion(data As String, StringType As String) As String
+    Private Function ParseVersion(data As String, key As String) As String
         ' Normalize line endings
         Dim normalizedData As String = data.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
 
@@ -224,7 +224,7 @@ Public Class Updater
         ' Look for the requested key in the lines
         For Each line As String In lines
             ' Check if the line contains the key
-            If line.Contains(StringType) Then
+            If line.Contains(key) Then
                 ' Split the line by the '=' character and take the value part
                 Dim parts As String() = line.Split(New String() {"="}, StringSplitOptions.None)
                 If parts.Length > 1 Then
