@@ -138,10 +138,9 @@ Public Class Updater
             Using stream As New FileStream(GSaveLight, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Dim hasher As New MD5CryptoServiceProvider()
                 hasher.ComputeHash(stream)
-                Dim hashBytes As Byte() = hasher.Hash
 
                 Dim sb As New StringBuilder()
-                For Each b As Byte In hashBytes
+                For Each b As Byte In hasher.Hash
                     ' Two uppercase hex digits per byte, so the 16 MD5 bytes become 32 characters. For
                     ' example, 0x0A gives "0A".
                     sb.Append(String.Format("{0:X2}", b)) ' Format dalam Hexadecimal
@@ -164,8 +163,7 @@ Public Class Updater
             If remoteHash IsNot Nothing AndAlso remoteHash <> localHash Then
                 If IsProcessRunning("GSaveLight") Then
                     ' Mematikan aplikasi GSaveLight.exe
-                    Dim processes As Process() = Process.GetProcessesByName("GSaveLight")
-                    For Each proc As Process In processes
+                    For Each proc As Process In Process.GetProcessesByName("GSaveLight")
                         ' Every process with this name is ended so that GSaveLight.exe can be
                         ' overwritten when the download completes.
                         proc.Kill()
